@@ -41,6 +41,9 @@ Public Class xoredServer
     Private ipendpoint As New IPEndPoint(IPAddress.Any, Port)
 
     Public Function Log(LogText As String)
+        SyncLock Me
+            File.AppendAllText(My.Computer.FileSystem.CurrentDirectory() & "\" & "Log.txt", LogText & Environment.NewLine)
+        End SyncLock
     End Function
 
     ' transforms bytes to image
@@ -194,6 +197,11 @@ Public Class xoredServer
             Return True
         End If
     End Function
+
+    Public Shared Sub Main()
+        Dim Server As New xoredServer
+        Server.StartServer()
+    End Sub
 
     Public Function StartServer()
 
