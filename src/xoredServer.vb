@@ -12,8 +12,6 @@ Imports System.Security.Cryptography
 
 Public Class xoredServer
 
-    Private INI As New IniManager
-
     Public Port As Integer = 8000
     Public Users As Integer = 0
     Public ConnectedUsers As Integer = 0
@@ -542,11 +540,15 @@ Public Class xoredServer
                             'Validate that sender is Loggedin!
                             If CheckIfUserVerified(SplitString(2), SplitString(3)) = True Then
                                 'Check Friend exists
-                                Dim AccountFile As String = GetPathInFolder("Accounts", SplitString(2) & ".ini")
-                                Dim CheckIfFriendExist As String = ""
-                                If AccountFile IsNot Nothing Then
-                                    CheckIfFriendExist = INI.INI_ReadValueFromFile("Information", "Friends", "", AccountFile)
-                                End If
+                                Dim connection As New SqliteConnection()
+                                connection.ConnectionString = "Data Source=" & DataBaseFileName & ";"
+                                connection.Open()
+                                Dim command As SqliteCommand = connection.CreateCommand()
+                                command.CommandText = "SELECT Friends FROM user Where Username = @Username"
+                                command.Parameters.AddWithValue("@Username", SplitString(2))
+                                Dim CheckIfFriendExist As String = command.ExecuteScalar()
+                                command.Dispose()
+                                connection.Close()
 
                                 If Not CheckIfFriendExist.Contains("[~1]" & SplitString(1) & "[+1]") Then
                                     SendPacket("/SendInviteToClient " & SplitString(1) & " " & SplitString(2))
@@ -597,7 +599,7 @@ Public Class xoredServer
                                 connection.Close()
 
 
-                                FriendList = FriendList.Replace(SplitString(1), "")
+                                FriendList = FriendList.Replace("[~1]" & SplitString(1) & "[+1]", "")
 
                                 Dim connection2 As New SqliteConnection()
                                 connection2.ConnectionString = "Data Source=" & DataBaseFileName & ";"
@@ -633,7 +635,7 @@ Public Class xoredServer
                                 command3.Dispose()
                                 connection3.Close()
 
-                                FriendList2 = FriendList2.Replace(SplitString(2), "")
+                                FriendList2 = FriendList2.Replace("[~1]" & SplitString(2) & "[+1]", "")
 
                                 Dim connection4 As New SqliteConnection()
                                 connection4.ConnectionString = "Data Source=" & DataBaseFileName & ";"
@@ -758,14 +760,10 @@ Public Class xoredServer
                                                 clientconip = item.SubItems(1).Text
                                             End If
                                         Next
-                                        Dim TargetAccountFile As String = GetPathInFolder("Accounts", SplitString(1) & ".ini")
-                                        If Not String.IsNullOrEmpty(clientconip) AndAlso TargetAccountFile IsNot Nothing Then
-                                            SendPrivatePacket("/SendFriendListToClient " & SplitString(1) & " " & INI.INI_ReadValueFromFile("Information", "Friends", "", TargetAccountFile), clientconip)
+                                        If Not String.IsNullOrEmpty(clientconip) Then
+                                            SendPrivatePacket("/SendFriendListToClient " & SplitString(1) & " " & FriendListToSend2, clientconip)
                                         End If
-                                        Dim SenderAccountFile As String = GetPathInFolder("Accounts", SplitString(2) & ".ini")
-                                        If SenderAccountFile IsNot Nothing Then
-                                            SendPrivatePacket("/SendFriendListToClient " & SplitString(2) & " " & INI.INI_ReadValueFromFile("Information", "Friends", "", SenderAccountFile), ClientIP)
-                                        End If
+                                        SendPrivatePacket("/SendFriendListToClient " & SplitString(2) & " " & FriendListToSend, ClientIP)
                                     End If
                                 End If
                             End If
@@ -895,8 +893,7 @@ Public Class xoredServer
                             Console.WriteLine(ClientIP & ": " & "RecvSender:{0}  |  PacketID:{1}  ", SplitString(1), SplitString(2))
                             Log(ClientIP & ": " & "RecvSender:{0}  |  PacketID:{1}  " & SplitString(1) & " " & SplitString(2))
 
-                            Dim AccountFile As String = GetPathInFolder("Accounts", SplitString(1) & ".ini")
-                            If AccountFile IsNot Nothing AndAlso SplitString(3) = INI.INI_ReadValueFromFile("Information", "Password", "", AccountFile) Then
+                            If CheckIfUserVerified(SplitString(1), SplitString(3)) = True Then
 
 
                                 If TypingUserList.Contains(SplitString(1)) Then
