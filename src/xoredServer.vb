@@ -62,7 +62,7 @@ Public Class xoredServer
         ' save image to stream
         Image.Save(M, Image.RawFormat)
         ' set byte converted image
-        IMGBytesResult = M.GetBuffer()
+        IMGBytesResult = M.ToArray()
         ' return bytes
         Return IMGBytesResult
     End Function
@@ -77,8 +77,15 @@ Public Class xoredServer
         Return enc.GetString(Barr)
     End Function
 
+    ' the connections at this moment: other threads add and remove them while a packet is sent
+    Private Function ListCopy() As Connection()
+        SyncLock list
+            Return list.ToArray()
+        End SyncLock
+    End Function
+
     Private Sub SendPacket(s As String)
-        For Each client As Connection In list
+        For Each client As Connection In ListCopy()
             Try
                 client.streamw.WriteLine(Crypt.Encrypt(s, client.Key))
                 client.streamw.Flush()
@@ -89,10 +96,10 @@ Public Class xoredServer
     End Sub
 
 
-    Private Sub SendPrivatePacket(s As String, IP As String)
-        For Each client As Connection In list
+    Private Sub SendPrivatePacket(s As String, EndPoint As String)
+        For Each client As Connection In ListCopy()
             Try
-                If client.IP = IP Then
+                If client.EndPoint = EndPoint Then
                     client.streamw.WriteLine(Crypt.Encrypt(s, client.Key))
                     client.streamw.Flush()
                 End If
@@ -188,6 +195,8 @@ Public Class xoredServer
         command.Parameters.AddWithValue("@Username", Username)
         command.Parameters.AddWithValue("@Password", Crypt.String2MD5(Password))
         UserCount = Convert.ToInt32(command.ExecuteScalar())
+        command.Dispose()
+        connection.Close()
 
         If UserCount = 0 Then
             Return False
@@ -254,17 +263,23 @@ Public Class xoredServer
             newcon.streamr = New StreamReader(newcon.stream)
             newcon.streamw = New StreamWriter(newcon.stream)
             newcon.IP = IPAddress.Parse(CType(client.Client.RemoteEndPoint, Net.IPEndPoint).Address.ToString()).ToString()
+            newcon.EndPoint = client.Client.RemoteEndPoint.ToString()
             newcon.Key = RandomString(10, 15)
-            list.Add(newcon)
+            SyncLock list
+                list.Add(newcon)
+            End SyncLock
             'send Key
             newcon.streamw.WriteLine(Crypt.Encrypt("/Key " & newcon.Key, "xored"))
             newcon.streamw.Flush()
 
             Dim clientIP As String = System.Net.IPAddress.Parse(CType(client.Client.RemoteEndPoint, Net.IPEndPoint).Address.ToString()).ToString
-            Dim BannedIps As String = My.Computer.FileSystem.ReadAllText(My.Computer.FileSystem.CurrentDirectory() & "\" & "BannedIPs.txt")
+            Dim BannedIpsFile As String = My.Computer.FileSystem.CurrentDirectory() & "\" & "BannedIPs.txt"
+            Dim BannedIps As String() = If(File.Exists(BannedIpsFile), File.ReadAllLines(BannedIpsFile), {})
 
             If BannedIps.Contains(clientIP) Then
-                list.Remove(newcon)
+                SyncLock list
+                    list.Remove(newcon)
+                End SyncLock
                 newcon.stream.Close()
                 newcon.stream.Dispose()
                 newcon.streamw.Close()
@@ -358,7 +373,7 @@ Public Class xoredServer
                                 Console.WriteLine(ClientIP & ": " & "Account does already exist.")
                                 Log(ClientIP & ": " & "Account does already exist.")
 
-                                SendPrivatePacket("PacketID: " & SplitString(3) & " regReturn 1", ClientIP)
+                                SendPrivatePacket("PacketID: " & SplitString(3) & " regReturn 1", con.EndPoint)
 
                                 Console.WriteLine("--------------------------------------------------------------------")
                                 Log("--------------------------------------------------------------------")
@@ -381,7 +396,7 @@ Public Class xoredServer
 
                                     Log(ClientIP & ": " & "Account " & Chr(34) & SplitString(1) & Chr(34) & " " & " " & "has been created.")
                                     Console.WriteLine(ClientIP & ": " & "Account " & Chr(34) & SplitString(1) & Chr(34) & " " & " " & "has been created.")
-                                    SendPrivatePacket("PacketID: " & SplitString(3) & " regReturn 0", ClientIP)
+                                    SendPrivatePacket("PacketID: " & SplitString(3) & " regReturn 0", con.EndPoint)
                                     Console.WriteLine("--------------------------------------------------------------------")
                                     Log("--------------------------------------------------------------------")
                                     IpTimeOutList.Add(ClientIP)
@@ -422,7 +437,7 @@ Public Class xoredServer
                         If AccountExist = False Then
                             Console.WriteLine(ClientIP & ": " & "Wrong username or password.")
                             Log(ClientIP & ": " & "Wrong username or password.")
-                            SendPrivatePacket("PacketID: " & PacketID & " logReturn 1", ClientIP)
+                            SendPrivatePacket("PacketID: " & PacketID & " logReturn 1", con.EndPoint)
 
                             Console.WriteLine("--------------------------------------------------------------------")
                             Log("--------------------------------------------------------------------")
@@ -431,7 +446,7 @@ Public Class xoredServer
 
                             Console.WriteLine(ClientIP & ": " & "Account " & Chr(34) & RecvUsername & Chr(34) & " " & " " & "has logged in.")
                             Log(ClientIP & ": " & "Account " & Chr(34) & RecvUsername & Chr(34) & " " & " " & "has logged in.")
-                            SendPrivatePacket("PacketID: " & PacketID & " logReturn 0", ClientIP)
+                            SendPrivatePacket("PacketID: " & PacketID & " logReturn 0", con.EndPoint)
 
                             HeartBeatList.Add("[~1]" & RecvUsername & "[+1]")
                             con.Username = RecvUsername
@@ -445,7 +460,7 @@ Public Class xoredServer
                             Next
                             If Not GotItem Then
                                 Dim item = LvUserWithIp.Items.Add("[~1]" & RecvUsername & "[+1]")
-                                item.SubItems.Add(ClientIP)
+                                item.SubItems.Add(con.EndPoint)
                                 item = Nothing
                                 Console.WriteLine("--------------------------------------------------------------------")
                                 Log("--------------------------------------------------------------------")
@@ -674,7 +689,7 @@ Public Class xoredServer
                             Console.WriteLine(ClientIP & ": " & "AcceptTarget:{0}  |  Sender:{1}  |  SenderUsername:{2}  |  SenderPassword:{3}  |  PacketID:{1}", SplitString(1), SplitString(2), SplitString(3), "***", SplitString(5))
                             Log(ClientIP & ": " & "AcceptTarget:{0}  |  Sender:{1}  |  SendeUsername:{2}  |  SenderPassword:{3}  |  PacketID:{1} " & SplitString(1) & " " & SplitString(2) & " " & SplitString(3) & " " & "***" & " " & SplitString(5))
                             'Validate that sender is Login in!
-                            If CheckIfUserVerified(SplitString(3), SplitString(4)) = True Then
+                            If SplitString(3) = SplitString(2) AndAlso CheckIfUserVerified(SplitString(3), SplitString(4)) = True Then
 
                                 Dim FriendList As String = ""
                                 Dim FriendList2 As String = ""
@@ -763,7 +778,7 @@ Public Class xoredServer
                                         If Not String.IsNullOrEmpty(clientconip) Then
                                             SendPrivatePacket("/SendFriendListToClient " & SplitString(1) & " " & FriendListToSend2, clientconip)
                                         End If
-                                        SendPrivatePacket("/SendFriendListToClient " & SplitString(2) & " " & FriendListToSend, ClientIP)
+                                        SendPrivatePacket("/SendFriendListToClient " & SplitString(2) & " " & FriendListToSend, con.EndPoint)
                                     End If
                                 End If
                             End If
@@ -811,7 +826,7 @@ Public Class xoredServer
                                 command.Dispose()
                                 connection.Close()
 
-                                SendPrivatePacket("/SendFriendListToClient " & SplitString(2) & " " & OutputFriendList, ClientIP)
+                                SendPrivatePacket("/SendFriendListToClient " & SplitString(2) & " " & OutputFriendList, con.EndPoint)
                             End If
                             Console.WriteLine("--------------------------------------------------------------------")
                             Log("--------------------------------------------------------------------")
@@ -938,7 +953,7 @@ Public Class xoredServer
                                     LoadChat = LoadChat.Replace(System.Environment.NewLine, "~nl=")
                                     LoadChat = LoadChat.Replace(" ", "'sp%")
                                     If SendOfflineChatOnJoin = True Then
-                                        SendPrivatePacket(SplitString(1) & " SendWholeChat " & LoadChat & " " & PacketID, ClientIP)
+                                        SendPrivatePacket(SplitString(1) & " SendWholeChat " & LoadChat & " " & PacketID, con.EndPoint)
                                     End If
                                 Next
 
@@ -970,7 +985,7 @@ Public Class xoredServer
 
                             If SplitString(2).Length < MaxImageSize Then 'only saves image on server if it is smaller than MaxImageSize, a too large image can crash the client
                                 Dim ImagePath As String = GetPathInFolder("Images", RecvUsername & ".txt")
-                                If Not IpTimeOutList.Contains(ClientIP) AndAlso ImagePath IsNot Nothing Then
+                                If Not IpTimeOutList.Contains(ClientIP) AndAlso ImagePath IsNot Nothing AndAlso RecvUsername = con.Username Then
                                     If My.Computer.FileSystem.FileExists(ImagePath) Then
                                         My.Computer.FileSystem.DeleteFile(ImagePath)
                                     End If
@@ -1020,10 +1035,10 @@ Public Class xoredServer
                                             'Get Number of Files in Room Directory
                                             Dim FileCount As Integer = System.IO.Directory.GetFiles(My.Computer.FileSystem.CurrentDirectory() & "\Room\", "*.txt").Count
                                             'Search FileSize of Last File in Directory
-                                            Dim LastFile As String = FileCount
+                                            Dim LastFile As String = Math.Max(FileCount, 1)
                                             Dim LastFileInfo As FileInfo
                                             LastFileInfo = New FileInfo(My.Computer.FileSystem.CurrentDirectory() & "\Room\" & LastFile & ".txt")
-                                            Dim LastFileSize As Long = LastFileInfo.Length
+                                            Dim LastFileSize As Long = If(LastFileInfo.Exists, LastFileInfo.Length, 0)
                                             'If FileSize < 500kb save to file  or ELSE create a new File
                                             If LastFileSize < 500000 Then
                                                 Using w As StreamWriter = File.AppendText(My.Computer.FileSystem.CurrentDirectory() & "\Room\" & LastFile & ".txt")
@@ -1134,7 +1149,7 @@ Public Class xoredServer
                                             objWriter.Close()
 
                                             IpTimeOutList.Add(ClientIP)
-                                            SendPrivatePacket("/FileAccepted " & RecvReqUsername, ClientIP)
+                                            SendPrivatePacket("/FileAccepted " & RecvReqUsername, con.EndPoint)
                                             Log(ClientIP & ": " & "Recv SendFilePacket by " & RecvReqUsername)
                                             Console.WriteLine(ClientIP & ": " & "FileAccepted")
 
@@ -1146,10 +1161,10 @@ Public Class xoredServer
                                             For Each fi In Files
                                                 SaveString += "[~1]" & fi.Name & "[+1]"
                                             Next
-                                            SendPrivatePacket("/SendFileListToClient " & SplitString(1) & " " & SaveString, ClientIP)
+                                            SendPrivatePacket("/SendFileListToClient " & SplitString(1) & " " & SaveString, con.EndPoint)
 
                                         Else
-                                            SendPrivatePacket("/FileAlreadyExist " & RecvReqUsername, ClientIP)
+                                            SendPrivatePacket("/FileAlreadyExist " & RecvReqUsername, con.EndPoint)
                                             Console.WriteLine(ClientIP & ": " & "File does already exist")
                                         End If
                                     End If
@@ -1180,7 +1195,7 @@ Public Class xoredServer
                                 Dim UploadPath As String = GetPathInFolder("Files", SplitString(1) & ".txt")
                                 If UploadPath IsNot Nothing Then
                                     Dim ReadFileToUpload As String = My.Computer.FileSystem.ReadAllText(UploadPath)
-                                    SendPrivatePacket("/SendFileToClient " & " " & SplitString(2) & " " & ReadFileToUpload, ClientIP)
+                                    SendPrivatePacket("/SendFileToClient " & " " & SplitString(2) & " " & ReadFileToUpload, con.EndPoint)
                                 End If
                             Catch ex As Exception
 
@@ -1208,7 +1223,7 @@ Public Class xoredServer
                             For Each fi In Files
                                 SaveString += "[~1]" & fi.Name & "[+1]"
                             Next
-                            SendPrivatePacket("/SendFileListToClient " & SplitString(1) & " " & SaveString, ClientIP)
+                            SendPrivatePacket("/SendFileListToClient " & SplitString(1) & " " & SaveString, con.EndPoint)
                         Next
                         Console.WriteLine("--------------------------------------------------------------------")
                         Log("--------------------------------------------------------------------")
@@ -1237,7 +1252,7 @@ Public Class xoredServer
                                 Dim ImagePath As String = GetPathInFolder("Images", SplitString(1) & ".txt")
                                 If ImagePath IsNot Nothing Then
                                     Dim ReadFileToUpload As String = My.Computer.FileSystem.ReadAllText(ImagePath)
-                                    SendPrivatePacket("/SendRequestedImage" & " " & SplitString(2) & " " & SplitString(1) & " " & ReadFileToUpload, ClientIP)
+                                    SendPrivatePacket("/SendRequestedImage" & " " & SplitString(2) & " " & SplitString(1) & " " & ReadFileToUpload, con.EndPoint)
                                 End If
                             Catch ex As Exception
 
@@ -1254,7 +1269,9 @@ Public Class xoredServer
             Catch ex As Exception
                 Try
                     Dim clientIP As String = con.IP
-                    list.Remove(con)
+                    SyncLock list
+                        list.Remove(con)
+                    End SyncLock
                     con.stream.Close()
                     con.stream.Dispose()
                     con.streamw.Close()
@@ -1264,7 +1281,7 @@ Public Class xoredServer
 
                     For x As Integer = LvUserWithIp.Items.Count - 1 To 0 Step -1
                         Dim item As ListViewItem = LvUserWithIp.Items(x)
-                        If item.SubItems(1).Text = clientIP Then
+                        If item.SubItems(1).Text = con.EndPoint Then
                             LvUserWithIp.Items.Remove(item)
                         End If
                     Next
@@ -1288,12 +1305,13 @@ Public Class xoredServer
         Loop
     End Sub
 
-    Private Structure Connection
+    Private Class Connection
         Public stream As NetworkStream
         Public streamw As StreamWriter
         Public streamr As StreamReader
         Public IP As String
+        Public EndPoint As String
         Public Key As String
         Public Username As String
-    End Structure
+    End Class
 End Class

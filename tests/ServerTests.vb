@@ -50,7 +50,7 @@ Public Class ServerTests
         Dim Client As ChatClient = Connect()
         Client.Send("/register " & Name & " pw 1")
         Client.Receive("PacketID: 1 regReturn 0")
-        ' a client that connects while a packet is handled can break off its handler: the server's list of connections is not locked
+        ' the handler goes on after its answer: let it end before the client goes on
         Client.Sync()
         Return Client
     End Function
@@ -89,8 +89,17 @@ Public Class ServerTests
 
     <Fact>
     Public Sub BannedAddressGetsTheKeyAndIsClosed()
-        File.WriteAllText(Path.Combine(Server.Folder, "BannedIPs.txt"), "127.0.9.9")
+        Dim BanFile As String = Path.Combine(Server.Folder, "BannedIPs.txt")
+        ' no list bans nobody, and a line bans its own address, not the addresses it holds
+        File.Delete(BanFile)
         Using Client As New ChatClient("127.0.9.9")
+            Client.Sync()
+        End Using
+        File.WriteAllText(BanFile, "127.0.9.99" & Environment.NewLine & "127.0.9.8")
+        Using Client As New ChatClient("127.0.9.9")
+            Client.Sync()
+        End Using
+        Using Client As New ChatClient("127.0.9.8")
             ' a packet sent to all before the address was checked may come first
             Assert.True(Client.Reader.ReadLine() Is Nothing OrElse Client.Reader.ReadLine() Is Nothing)
         End Using
@@ -126,9 +135,11 @@ Public Class ServerTests
 
     <Fact>
     Public Sub LoginRefusesAWrongPassword()
-        Using Client As ChatClient = Registered("logwrong")
+        Using Client As ChatClient = Registered("logwrong"), Neighbour As New ChatClient(Client.Address)
             Client.Send("/login logwrong wrong 4")
             Assert.Equal("PacketID: 4 logReturn 1", Client.Receive("PacketID: 4"))
+            ' an answer goes to its own connection, not to all from the same address
+            Assert.DoesNotContain(Neighbour.Sync(), Function(Packet) Packet.StartsWith("PacketID"))
         End Using
     End Sub
 
@@ -157,6 +168,8 @@ Public Class ServerTests
 
     <Fact>
     Public Sub ChatGoesToAllAndIntoTheRoom()
+        ' the first message into an empty room starts its first file
+        File.Delete(Path.Combine(Server.Folder, "Room", "1.txt"))
         Using Client As ChatClient = Registered("chatuser"), Other As ChatClient = Connect()
             Client.WaitTick()
             Client.Send("/Chat chatuser hello 3 extra pw")
@@ -233,7 +246,12 @@ Public Class ServerTests
 
     <Fact>
     Public Sub AcceptInviteSendsBothTheirNewLists()
-        Using Inviter As ChatClient = LoggedIn("accinviter"), Accepter As ChatClient = LoggedIn("accaccepter")
+        Using Inviter As ChatClient = LoggedIn("accinviter"), Accepter As ChatClient = LoggedIn("accaccepter"), Other As ChatClient = Registered("accother")
+            ' only the one who sends it accepts for himself
+            Other.Send("/AcceptInvite accinviter accaccepter accother pw 5")
+            Other.Sync()
+            Inviter.Send("/RequestFriendList accinviter accinviter pw")
+            Assert.Equal("/SendFriendListToClient accinviter ", Inviter.Receive("/SendFriendListToClient"))
             Accepter.Send("/AcceptInvite accinviter accaccepter accaccepter pw 5")
             Assert.Equal("/SendFriendListToClient accinviter [~1]accaccepter[+1]", Inviter.Receive("/SendFriendListToClient"))
             Assert.Equal("/SendFriendListToClient accaccepter [~1]accinviter[+1]", Accepter.Receive("/SendFriendListToClient"))
@@ -264,8 +282,13 @@ Public Class ServerTests
 
     <Fact>
     Public Sub ImageIsStoredAndSent()
-        Using Client As ChatClient = Connect()
+        Using Client As ChatClient = LoggedIn("imageuser"), Other As ChatClient = Registered("imageother")
+            Other.WaitTick()
             Client.Send("/SendImage imageuser aW1hZ2U=")
+            Client.Sync()
+            ' only the user logged in on the connection sets his image
+            Other.Send("/SendImage imageuser b3RoZXI=")
+            Other.Sync()
             Client.Send("/RequestImage imageuser 4")
             Assert.Equal("/SendRequestedImage 4 imageuser aW1hZ2U=", Client.Receive("/SendRequestedImage"))
         End Using
