@@ -167,7 +167,7 @@ Public Class xoredServer
     Private Sub CreateDataBase()
         Dim connection As New Microsoft.Data.Sqlite.SqliteConnection
 
-        connection.ConnectionString = "Data Source=Accounts.sqlite;"
+        connection.ConnectionString = "Data Source=" & DataBaseFileName & ";"
         connection.Open()
 
         Dim command As SqliteCommand = connection.CreateCommand()
@@ -212,7 +212,7 @@ Public Class xoredServer
 
     Public Function StartServer()
 
-        If Not My.Computer.FileSystem.FileExists(My.Computer.FileSystem.CurrentDirectory() & "\" & "Accounts.sqlite") Then
+        If Not My.Computer.FileSystem.FileExists(My.Computer.FileSystem.CurrentDirectory() & "\" & DataBaseFileName) Then
             Console.WriteLine("No Database found! Generating new one...")
             Console.WriteLine("--------------------------------------------------------------------")
             CreateDataBase()
