@@ -262,7 +262,7 @@ Public Class xoredServer
             newcon.stream = client.GetStream()
             newcon.streamr = New StreamReader(newcon.stream)
             newcon.streamw = New StreamWriter(newcon.stream)
-            newcon.IP = IPAddress.Parse(CType(client.Client.RemoteEndPoint, Net.IPEndPoint).Address.ToString()).ToString()
+            newcon.IP = CType(client.Client.RemoteEndPoint, IPEndPoint).Address.ToString()
             newcon.EndPoint = client.Client.RemoteEndPoint.ToString()
             newcon.Key = RandomString(10, 15)
             SyncLock list
@@ -272,7 +272,7 @@ Public Class xoredServer
             newcon.streamw.WriteLine(Crypt.Encrypt("/Key " & newcon.Key, "xored"))
             newcon.streamw.Flush()
 
-            Dim clientIP As String = System.Net.IPAddress.Parse(CType(client.Client.RemoteEndPoint, Net.IPEndPoint).Address.ToString()).ToString
+            Dim clientIP As String = newcon.IP
             Dim BannedIpsFile As String = My.Computer.FileSystem.CurrentDirectory() & "\" & "BannedIPs.txt"
             Dim BannedIps As String() = If(File.Exists(BannedIpsFile), File.ReadAllLines(BannedIpsFile), {})
 
@@ -453,7 +453,7 @@ Public Class xoredServer
 
                             Dim GotItem As Boolean = False
                             For Each m As ListViewItem In LvUserWithIp.Items
-                                If m.SubItems(0).Text.ToString.Equals("[~1]" & RecvUsername & "[+1]") Then
+                                If m.SubItems(0).Text.Equals("[~1]" & RecvUsername & "[+1]") Then
                                     GotItem = True
                                     Exit For
                                 End If
