@@ -461,7 +461,6 @@ Public Class xoredServer
                             If Not GotItem Then
                                 Dim item = LvUserWithIp.Items.Add("[~1]" & RecvUsername & "[+1]")
                                 item.SubItems.Add(con.EndPoint)
-                                item = Nothing
                                 Console.WriteLine("--------------------------------------------------------------------")
                                 Log("--------------------------------------------------------------------")
                                 SendPacket("/JoinedPacket")
@@ -1017,8 +1016,6 @@ Public Class xoredServer
                             Console.WriteLine(ClientIP & ": " & "RecvID:{0}  |  RecvMessage:{1}  |  PacketID:{2}", SplitString(1), SplitString(2), SplitString(3))
                             Log(ClientIP & ": " & "RecvID:{0}  |  RecvMessage:{1}  |  PacketID:{2} " & SplitString(1) & " " & SplitString(2) & " " & SplitString(3))
 
-                            Dim CharPlus As String = Field(1)
-                            Dim ClientID As String = Field
                             Dim ClientMessage As String = SplitString(4)
                             Dim ClientPassword As String = SplitString(5)
 
