@@ -324,7 +324,7 @@ Public Class xoredServer
                         Console.WriteLine(ClientIP & ": " & "Recv RegPacket")
                         Log(ClientIP & ": " & "Recv RegPacket")
 
-                        Dim UsernameExist As Boolean = False
+                        Dim UsernameAvailable As Boolean = False
                         Dim SplitString(), strArr() As String
                         strArr = {recv}
                         For Each Field As String In strArr
@@ -346,7 +346,7 @@ Public Class xoredServer
                             UserCount = Convert.ToInt32(command.ExecuteScalar())
 
                             If UserCount = 0 Then
-                                UsernameExist = True
+                                UsernameAvailable = True
                                 UserCount = UserCount + 1
 
                                 command.Parameters.Clear()
@@ -355,21 +355,21 @@ Public Class xoredServer
                                 NewID = NewID + 1
 
                             Else
-                                UsernameExist = False
+                                UsernameAvailable = False
                             End If
 
                             command.Dispose()
                             connection.Close()
 
                             ' checkt ob Username enthält "[~1]" oder "[+1]"
-                            If SplitString(1).Contains("[~1]") Then UsernameExist = False
-                            If SplitString(1).Contains("[+1]") Then UsernameExist = False
+                            If SplitString(1).Contains("[~1]") Then UsernameAvailable = False
+                            If SplitString(1).Contains("[+1]") Then UsernameAvailable = False
 
                             ' checkt ob SonderZeichen verwendet wurden
-                            If SplitString(1).Contains("[") Then UsernameExist = False
-                            If SplitString(1).Contains("]") Then UsernameExist = False
+                            If SplitString(1).Contains("[") Then UsernameAvailable = False
+                            If SplitString(1).Contains("]") Then UsernameAvailable = False
 
-                            If UsernameExist = False Then
+                            If UsernameAvailable = False Then
                                 Console.WriteLine(ClientIP & ": " & "Account does already exist.")
                                 Log(ClientIP & ": " & "Account does already exist.")
 
