@@ -560,11 +560,11 @@ Public Class xoredServer
                                 Dim command As SqliteCommand = connection.CreateCommand()
                                 command.CommandText = "SELECT Friends FROM user Where Username = @Username"
                                 command.Parameters.AddWithValue("@Username", SplitString(2))
-                                Dim CheckIfFriendExist As String = command.ExecuteScalar()
+                                Dim FriendList As String = command.ExecuteScalar()
                                 command.Dispose()
                                 connection.Close()
 
-                                If Not CheckIfFriendExist.Contains("[~1]" & SplitString(1) & "[+1]") Then
+                                If Not FriendList.Contains("[~1]" & SplitString(1) & "[+1]") Then
                                     SendPacket("/SendInviteToClient " & SplitString(1) & " " & SplitString(2))
                                 End If
                             End If
