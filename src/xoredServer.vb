@@ -38,11 +38,11 @@ Public Class xoredServer
     Private client As New TcpClient
     Private ipendpoint As New IPEndPoint(IPAddress.Any, Port)
 
-    Public Function Log(LogText As String)
+    Public Sub Log(LogText As String)
         SyncLock Me
             File.AppendAllText(My.Computer.FileSystem.CurrentDirectory() & "\" & "Log.txt", LogText & Environment.NewLine)
         End SyncLock
-    End Function
+    End Sub
 
     ' transforms bytes to image
     Private Function BytesToImage(ByVal ImageBytes() As Byte) As Image
@@ -210,7 +210,7 @@ Public Class xoredServer
         Server.StartServer()
     End Sub
 
-    Public Function StartServer()
+    Public Sub StartServer()
 
         If Not My.Computer.FileSystem.FileExists(My.Computer.FileSystem.CurrentDirectory() & "\" & DataBaseFileName) Then
             Console.WriteLine("No Database found! Generating new one...")
@@ -307,7 +307,7 @@ Public Class xoredServer
 
         Loop
 
-    End Function
+    End Sub
 
     Private Sub ListenToConnection(con As Connection)
 
