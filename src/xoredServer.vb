@@ -87,8 +87,10 @@ Public Class xoredServer
     Private Sub SendPacket(s As String)
         For Each client As Connection In ListCopy()
             Try
-                client.streamw.WriteLine(Crypt.Encrypt(s, client.Key))
-                client.streamw.Flush()
+                SyncLock client.streamw
+                    client.streamw.WriteLine(Crypt.Encrypt(s, client.Key))
+                    client.streamw.Flush()
+                End SyncLock
             Catch ex As Exception
 
             End Try
@@ -100,8 +102,10 @@ Public Class xoredServer
         For Each client As Connection In ListCopy()
             Try
                 If client.EndPoint = EndPoint Then
-                    client.streamw.WriteLine(Crypt.Encrypt(s, client.Key))
-                    client.streamw.Flush()
+                    SyncLock client.streamw
+                        client.streamw.WriteLine(Crypt.Encrypt(s, client.Key))
+                        client.streamw.Flush()
+                    End SyncLock
                 End If
             Catch ex As Exception
 
@@ -265,12 +269,12 @@ Public Class xoredServer
             newcon.IP = CType(client.Client.RemoteEndPoint, IPEndPoint).Address.ToString()
             newcon.EndPoint = client.Client.RemoteEndPoint.ToString()
             newcon.Key = RandomString(10, 15)
-            SyncLock list
-                list.Add(newcon)
-            End SyncLock
             'send Key
             newcon.streamw.WriteLine(Crypt.Encrypt("/Key " & newcon.Key, "xored"))
             newcon.streamw.Flush()
+            SyncLock list
+                list.Add(newcon)
+            End SyncLock
 
             Dim clientIP As String = newcon.IP
             Dim BannedIpsFile As String = My.Computer.FileSystem.CurrentDirectory() & "\" & "BannedIPs.txt"
